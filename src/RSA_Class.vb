@@ -35,7 +35,7 @@ Public Class RSA_Class
             On Error Resume Next
             Dim strPath As String = ""
             If Connect_uSD() Then
-                Default_Certificate = uSD.get_Certificate(uSD.Application.EXTKey, "")
+                Default_Certificate = uSD.Certificate(uSD.Application.EXTKey, "")
                 uSD.Disconnect()
                 CertificateStorePath(strPath)
                 If Not strPath = "" Then
@@ -55,7 +55,7 @@ Public Class RSA_Class
         Set(value As Byte())
             On Error Resume Next
             If Connect_uSD() Then
-                keys.Certificate = uSD.get_Certificate(uSD.Application.EXTKey, "")
+                keys.Certificate = uSD.Certificate(uSD.Application.EXTKey, "")
                 value = keys.Certificate
                 uSD.Disconnect()
             Else
@@ -68,7 +68,7 @@ Public Class RSA_Class
         Get
             On Error Resume Next
             If Certificate.Count < 10 Then Certificate = Default_Certificate
-            Certificate_Serial = keys.get_CertificateSerial(Certificate)
+            Certificate_Serial = keys.CertificateSerial(Certificate)
             Err.Clear()
         End Get
     End Property
@@ -90,7 +90,7 @@ Public Class RSA_Class
                         End If
                     End If
                 Else
-                    PublicKey = keys.get_Public_Key(ReturnPEM)
+                    PublicKey = keys.Public_Key(ReturnPEM)
                 End If
                 If Not strPath = "" Then
                     If Not Right(strPath, 1) = "\" Then
@@ -101,7 +101,7 @@ Public Class RSA_Class
                 End If
                 uSD.Disconnect()
             Else
-                PublicKey = keys.get_Public_Key(ReturnPEM)
+                PublicKey = keys.Public_Key(ReturnPEM)
             End If
             Err.Clear()
         End Get
@@ -150,7 +150,7 @@ Public Class RSA_Class
                 End If
             Else
                 Dim strfake As String = PIN
-                PrivateKey = keys.get_Private_Key(PIN, ReturnPEM)
+                PrivateKey = keys.Private_Key(PIN, ReturnPEM)
                 PIN = strfake
                 If PrivateKey.Length > 10 Then
                     If Err.Number = 0 Then bUsedPin = True Else bUsedPin = False
@@ -160,7 +160,7 @@ Public Class RSA_Class
                 If Not bUsedPin Then
                     Thread.Sleep(333)
                     strfake = PIN
-                    PrivateKey = keys.get_Private_Key(PIN, ReturnPEM)
+                    PrivateKey = keys.Private_Key(PIN, ReturnPEM)
                     PIN = strfake
                 End If
                 Err.Clear()
@@ -687,7 +687,7 @@ Public Class RSA_Class
         cert = Default_Certificate
         PIN = Certificate_Serial(cert)
         Default_Certificate = cert
-        rbPRK = keys.get_Private_Key("000000", False)
+        rbPRK = keys.Private_Key("000000", False)
 
         Dim rbcert() As Byte = {}
 
@@ -812,7 +812,7 @@ Public Class RSA_Class
         ascertload = Me.Certificate_Serial(rbNoCert)
         fing = uSD.CardSerial
         uSDapp = uSD.Application.EXTKey
-        ExtCert = uSD.get_Certificate(uSDapp, "81")
+        ExtCert = uSD.Certificate(uSDapp, "81")
         PK_MY_PEM = Me.PublicKey
         PK_EXT_PEM = Me.PublicKey(False)
         uSD.get_PublicKey(uSDapp, "81", PK_EXT_M, PK_EXT_EXP, PK_EXT_BLOB, PK_EXT_PEM)
@@ -846,7 +846,7 @@ Public Class RSA_Class
         LoadCertificate = False
         If Me.Connect_uSD Then
             If InStr(LCase(CertName), "default") > 0 Then
-                cert = uSD.get_Certificate(uSD.Application.EXTKey, "")
+                cert = uSD.Certificate(uSD.Application.EXTKey, "")
                 If cert.Length > 10 Then LoadCertificate = True
             Else
                 LoadCertificate = regi.Load_Certificate(CertName, cert)

@@ -1,0 +1,65 @@
+Imports System.Security.Cryptography
+Imports System.Security.Cryptography.X509Certificates
+Imports System.Text
+Imports Xunit
+
+''' <summary>Jobs 15 to 18 in software: encrypt, decrypt, sign a hash and recover it.</summary>
+Public Class CryptoJobs
+    Private ReadOnly Text As Byte() = Encoding.UTF8.GetBytes("RawRSA text")
+
+    <Fact>
+    Public Sub EncryptWithCertificateOrPublicKeyAndDecrypt()
+        Dim RSA = Store.Fresh()
+        Dim PublicKey As Byte() = New X509Certificate(Vectors.certSrvBuf).GetPublicKey()
+        For Each Key As Byte() In {Vectors.certSrvBuf, PublicKey}
+            Dim Encrypted As Byte() = {}, Decrypted As Byte() = {}
+            Assert.True(RSA.RSAEncryptPUB_1(Key, Text, Encrypted))
+            Assert.Equal(128, Encrypted.Length)
+            Assert.True(RSA.RSADecryptPrivate(Vectors.privkeySrvBuf, Encrypted, Decrypted))
+            Assert.Equal(Text, Decrypted)
+            ' RSADecryptPRIV_1 leaves the PKCS#1 block whole: 00 02, filler, 00, the text.
+            Assert.True(RSA.RSADecryptPRIV_1(Vectors.privkeySrvBuf, Encrypted, Decrypted))
+            Assert.Equal(128, Decrypted.Length)
+            Assert.Equal(New Byte() {0, 2}, Decrypted.Take(2))
+            Assert.Equal(Text, Decrypted.Skip(128 - Text.Length))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub WrongPrivateKeyDoesNotGiveTheText()
+        Dim RSA = Store.Fresh()
+        Dim PrivateBlob As Byte() = {}, PublicBlob As Byte() = {}, PublicPEM As Byte() = {}, PrivatePEM As Byte() = {}
+        RSA.GenerateKeyPairBLOB(1024, PrivateBlob, PublicBlob)
+        RSA.KeyBLOB2PEM(PublicBlob, PublicPEM, PrivateBlob, PrivatePEM)
+        Dim Encrypted As Byte() = {}, Decrypted As Byte() = {}
+        RSA.RSAEncryptPUB_1(Vectors.certSrvBuf, Text, Encrypted)
+        RSA.RSADecryptPrivate(PrivatePEM, Encrypted, Decrypted)
+        Assert.NotEqual(Text, Decrypted)
+    End Sub
+
+    <Fact>
+    Public Sub SignAndRecoverEachHashLength()
+        Dim RSA = Store.Fresh()
+        For Each Length As Integer In {16, 20, 32, 36}
+            Dim Hash As Byte() = RSA.Random_Bytes(Length)
+            Dim Signature As Byte() = RSA.Sign(Hash, Vectors.privkeySrvBuf)
+            Assert.Equal(128, Signature.Length)
+            Assert.Equal(Hash, RSA.ValidateSiganture(Signature, Vectors.certSrvBuf))
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub SignatureAndCryptogramAreStandardPkcs1()
+        Dim RSA = Store.Fresh()
+        Dim PrivateBlob As Byte() = {}, PublicBlob As Byte() = {}, PublicPEM As Byte() = {}, PrivatePEM As Byte() = {}
+        RSA.GenerateKeyPairBLOB(1024, PrivateBlob, PublicBlob)
+        RSA.KeyBLOB2PEM(PublicBlob, PublicPEM, PrivateBlob, PrivatePEM)
+        Dim CSP As New RSACryptoServiceProvider
+        CSP.ImportCspBlob(PrivateBlob)
+        Dim Hash As Byte() = SHA1.Create().ComputeHash(Text)
+        Assert.Equal(CSP.SignHash(Hash, CryptoConfig.MapNameToOID("SHA1")), RSA.Sign(Hash, PrivatePEM))
+        Dim Encrypted As Byte() = {}
+        Assert.True(RSA.RSAEncryptPUB_1(PublicPEM, Text, Encrypted))
+        Assert.Equal(Text, CSP.Decrypt(Encrypted, False))
+    End Sub
+End Class
