@@ -29,8 +29,7 @@ Public Class CryptoJobs
     Public Sub WrongPrivateKeyDoesNotGiveTheText()
         Dim RSA = Store.Fresh()
         Dim PrivateBlob As Byte() = {}, PublicBlob As Byte() = {}, PublicPEM As Byte() = {}, PrivatePEM As Byte() = {}
-        RSA.GenerateKeyPairBLOB(1024, PrivateBlob, PublicBlob)
-        RSA.KeyBLOB2PEM(PublicBlob, PublicPEM, PrivateBlob, PrivatePEM)
+        Store.NewKeyPair(RSA, PrivateBlob, PublicBlob, PublicPEM, PrivatePEM)
         Dim Encrypted As Byte() = {}, Decrypted As Byte() = {}
         RSA.RSAEncryptPUB_1(Vectors.certSrvBuf, Text, Encrypted)
         RSA.RSADecryptPrivate(PrivatePEM, Encrypted, Decrypted)
@@ -52,8 +51,7 @@ Public Class CryptoJobs
     Public Sub SignatureAndCryptogramAreStandardPkcs1()
         Dim RSA = Store.Fresh()
         Dim PrivateBlob As Byte() = {}, PublicBlob As Byte() = {}, PublicPEM As Byte() = {}, PrivatePEM As Byte() = {}
-        RSA.GenerateKeyPairBLOB(1024, PrivateBlob, PublicBlob)
-        RSA.KeyBLOB2PEM(PublicBlob, PublicPEM, PrivateBlob, PrivatePEM)
+        Store.NewKeyPair(RSA, PrivateBlob, PublicBlob, PublicPEM, PrivatePEM)
         Dim CSP As New RSACryptoServiceProvider
         CSP.ImportCspBlob(PrivateBlob)
         Dim Hash As Byte() = SHA1.Create().ComputeHash(Text)

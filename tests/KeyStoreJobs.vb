@@ -10,8 +10,7 @@ Public Class KeyStoreJobs
     ''' <summary>A new key pair, stored with the server certificate under the PIN 2468.</summary>
     Private Function Stored() As RawRSA.RSA_Class
         Dim RSA = Store.Fresh()
-        RSA.GenerateKeyPairBLOB(1024, PrivateBlob, PublicBlob)
-        RSA.KeyBLOB2PEM(PublicBlob, PublicPEM, PrivateBlob, PrivatePEM)
+        Store.NewKeyPair(RSA, PrivateBlob, PublicBlob, PublicPEM, PrivatePEM)
         Assert.True(RSA.Save_Certificate_And_KeyBlob(Vectors.certSrvBuf, PrivateBlob, "2468"))
         Return RSA
     End Function
@@ -71,8 +70,7 @@ Public Class KeyStoreJobs
     <Fact>
     Public Sub GeneratedKeyIsPutUnderThePinOnFirstUse()
         Dim RSA = Store.Fresh()
-        RSA.GenerateKeyPairBLOB(1024, PrivateBlob, PublicBlob)
-        RSA.KeyBLOB2PEM(PublicBlob, PublicPEM, PrivateBlob, PrivatePEM)
+        Store.NewKeyPair(RSA, PrivateBlob, PublicBlob, PublicPEM, PrivatePEM)
         Assert.Equal(PrivatePEM, RSA.PrivateKey("9753"))
         Assert.False(File.Exists(Store.StoreFile("prk.dat")))
         Assert.Equal(PrivateBlob, New RawRSA.RSA_Class().PrivateKey("9753", False))

@@ -7,7 +7,8 @@ Public Class SelfTests
         Dim RSA = Store.Fresh()
         Dim PrivateBlob As Byte() = {}, PublicBlob As Byte() = {}
         RSA.GenerateKeyPairBLOB(1024, PrivateBlob, PublicBlob)
-        RSA.Save_Certificate_And_KeyBlob(Vectors.certSrvBuf, PrivateBlob, "123456")
+        ' test2 takes the stored key to have the PIN 000000.
+        RSA.Save_Certificate_And_KeyBlob(Vectors.certSrvBuf, PrivateBlob, "000000")
         RSA.test()
         RSA.test2()
         RSA.test3()

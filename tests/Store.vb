@@ -31,6 +31,12 @@ Friend Module Store
         Return New RawRSA.RSA_Class
     End Function
 
+    ''' <summary>A new key pair as CSP blobs and in DER.</summary>
+    Friend Sub NewKeyPair(ByVal RSA As RawRSA.RSA_Class, ByRef PrivateBlob As Byte(), ByRef PublicBlob As Byte(), ByRef PublicPEM As Byte(), ByRef PrivatePEM As Byte())
+        RSA.GenerateKeyPairBLOB(1024, PrivateBlob, PublicBlob)
+        RSA.KeyBLOB2PEM(PublicBlob, PublicPEM, PrivateBlob, PrivatePEM)
+    End Sub
+
     Friend Function StoreFile(ByVal Name As String) As String
         Return Path.Combine(Folder, Name)
     End Function
