@@ -4,7 +4,6 @@
 ' private key, DER RSAPrivateKey) and card.pin (text), read when the class is created. Unset, or files
 ' missing: Info answers -1, no card is present.
 Imports System.IO
-Imports System.Numerics
 Imports System.Runtime.CompilerServices
 Imports System.Security.Cryptography.X509Certificates
 
