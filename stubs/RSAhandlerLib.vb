@@ -9,7 +9,6 @@ Namespace RSAhandlerLib
     Public Class RSAclass
         Private Modulus As BigInteger = BigInteger.Zero
         Private Exponent As BigInteger = BigInteger.Zero
-        Private PrivateLoaded As Boolean = False
 
         Public Function Info() As Integer
             Return 0
@@ -25,7 +24,7 @@ Namespace RSAhandlerLib
         Public Function LoadRSAPubKey(ByRef Key As Byte, ByVal Length As Integer) As Integer
             Try
                 Dim Numbers = RawKey.Integers(New X509Certificate(RawKey.Read(Key, Length)).GetPublicKey())
-                Return Load(Numbers(0), Numbers(1), False)
+                Return Load(Numbers(0), Numbers(1))
             Catch ex As Exception
                 Return 1
             End Try
@@ -34,25 +33,22 @@ Namespace RSAhandlerLib
         Public Function LoadRSAPriKey(ByRef Key As Byte, ByVal Length As Integer) As Integer
             Try
                 Dim Numbers = RawKey.Integers(RawKey.Read(Key, Length))
-                Return Load(Numbers(1), Numbers(3), True)
+                Return Load(Numbers(1), Numbers(3))
             Catch ex As Exception
                 Return 1
             End Try
         End Function
         Public Function RsaEncryptPub(ByRef Data As Byte, ByVal Length As Integer, ByRef Result As Byte, ByVal ResultLength As Integer) As Integer
-            If PrivateLoaded Then Return -1
             Return Compute(Data, Length, Result, ResultLength)
         End Function
         Public Function RsaDecryptPriv(ByRef Data As Byte, ByVal Length As Integer, ByRef Result As Byte, ByVal ResultLength As Integer) As Integer
-            If Not PrivateLoaded Then Return -1
             Return Compute(Data, Length, Result, ResultLength)
         End Function
 
-        Private Function Load(ByVal NewModulus As BigInteger, ByVal NewExponent As BigInteger, ByVal IsPrivate As Boolean) As Integer
+        Private Function Load(ByVal NewModulus As BigInteger, ByVal NewExponent As BigInteger) As Integer
             If NewModulus.Sign <= 0 Or NewExponent.Sign <= 0 Then Return 2
             Modulus = NewModulus
             Exponent = NewExponent
-            PrivateLoaded = IsPrivate
             Return 0
         End Function
         ''' <summary>Data^Exponent mod Modulus, written big-endian and left-padded to the modulus length;
