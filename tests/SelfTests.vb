@@ -3,7 +3,7 @@ Imports Xunit
 ''' <summary>Job 20: the class's own self-test routines.</summary>
 Public Class SelfTests
     <Fact>
-    Public Sub SelfTestsRunToTheirEnd()
+    Public Sub SelfTestsLeaveTheKeyUnder000000()
         Dim RSA = Store.Fresh()
         Dim PrivateBlob As Byte() = {}, PublicBlob As Byte() = {}
         RSA.GenerateKeyPairBLOB(1024, PrivateBlob, PublicBlob)
@@ -12,5 +12,10 @@ Public Class SelfTests
         RSA.test()
         RSA.test2()
         RSA.test3()
+        ' After both PIN changes in test2, a new instance finds the key and the certificate as they were stored.
+        Dim Reopened As New RawRSA.RSA_Class
+        Assert.Equal(PrivateBlob, Reopened.PrivateKey("000000", False))
+        Assert.Empty(Reopened.PrivateKey("123456"))
+        Assert.Equal(Vectors.certSrvBuf, Reopened.Default_Certificate)
     End Sub
 End Class
