@@ -96,7 +96,7 @@ Module ASN
 
 #Region "   Globals"
     Private l_PathCache As String = "" 'Path to Key-Files
-    Private l_Path As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase)
+    Private l_Path As String = System.IO.Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase).LocalPath)
 
     Public Property lpath() As String
         Get
@@ -151,6 +151,7 @@ Module ASN
                 reg = reg.OpenSubKey("AppID\\MobileCSP.DLL", False)
                 Dim regkey As Object = reg.GetValue("AppID")
                 MobileCSP = Trim(regkey)
+                reg.Close()
             End If
         End If
 
@@ -167,7 +168,7 @@ Module ASN
             If WorkingDir <> "" Then
                 If Right(WorkingDir, 1) = "\" Then WorkingDir = Left(WorkingDir, Len(WorkingDir) - 1)
             End If
-            If WorkingDir = "" Then WorkingDir = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase)
+            If WorkingDir = "" Then WorkingDir = System.IO.Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase).LocalPath)
             If ProcessExeFullPath <> "" Then
                 Err.Clear()
                 If File.Exists(ProcessExeFullPath) Or InStr(ProcessExeFullPath, "\") = 0 Then
@@ -179,6 +180,7 @@ Module ASN
                         If Parameter <> "" Then If Parameter.Length > 0 Then CertProcess.StartInfo.Arguments = Parameter
                         CertProcess.StartInfo.UseShellExecute = False
                         CertProcess.Start()
+                        CertProcess.Dispose()
                         debug.Debug("Started: " & ProcessExeFullPath & " " & Parameter)
                     Else
                         debug.Debug("Could not start process " & ProcessExeFullPath & ": " & Err.Number & " " & Err.Description)

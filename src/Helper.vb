@@ -296,12 +296,13 @@ Module Helper
             'Einfache DER-Kodierung
             DERhex = RawRSA.Byte2HEX(Certificate)
             ' Byte2HEX output is upper case with no spaces, so pos indexes DERhex directly. pos is
-            ' 1-based and is 0 when the pattern is not found.
+            ' 1-based and is 0 when the pattern is not found. The key starts after the pattern, the
+            ' BIT STRING's one length byte and its 00 byte of unused bits.
             Dim pos As Long = InStr(UCase(Replace(DERhex, " ", "")), "300D06092A864886F70D01010105000381")
             If pos > 0 Then
                 'fake vertifikat gefunden
                 debug.Debug("Key is fake Certificate")
-                DERhex = Right(DERhex, Len(DERhex) - pos - Len("300D06092A864886F70D01010105000381"))
+                DERhex = Mid(DERhex, pos + Len("300D06092A864886F70D01010105000381") + 4)
                 PublicKey = RawRSA.HEX2Byte(DERhex)
             Else
                 ' When no pattern is found, the input is treated as a bare public key.
@@ -318,7 +319,7 @@ Module Helper
     ''' delete is retried up to 10 times, 10 ms apart. StreamWriter writes UTF-8 without a
     ''' byte-order mark.
     ''' </summary>
-    Public Function SaveStringToFile(ByVal Data As String, ByVal FullPath As String, Optional ByVal ErrInfo As String = "") As Boolean
+    Public Function SaveStringToFile(ByVal Data As String, ByVal FullPath As String, Optional ByRef ErrInfo As String = "") As Boolean
         SaveStringToFile = False
         Try
             If Data <> "" AndAlso FullPath <> "" Then
@@ -360,16 +361,16 @@ Module Helper
                 ' A single Read call covers the whole length.
                 fhx.Read(fdata2, 0, bytesize)
                 Result = fdata2
-                fhx.Close()
             End If
+            fhx.Close()
         Else
             debug.Debug("File does not exist: " & Path)
         End If
         Return Result
     End Function
     ''' <summary>
-    ''' Returns False for empty data. Otherwise it returns True once the file is seen to exist,
-    ''' polling up to 11 times, 100 ms apart.
+    ''' Returns False for empty data or a write that fails. Otherwise it returns True once the file
+    ''' is seen to exist, polling up to 11 times, 100 ms apart.
     ''' </summary>
     Public Function WriteByteArray2File(ByVal DataBytes() As Byte, ByVal Path As String) As Boolean
         On Error Resume Next
@@ -387,6 +388,7 @@ Module Helper
             myFileStream.Write(DataBytes, 0, DataBytes.Length)
             myFileStream.Flush()
             myFileStream.Close()
+            If Err.Number <> 0 Then Err.Clear() : Return False
             myFileStream.Flush()
             myFileStream = Nothing
             Err.Clear()
@@ -443,7 +445,7 @@ Module Helper
     Private LastInputHex As String
     ''' <summary>
     ''' Produces upper-case pairs separated by single spaces, so "0aff12" gives "0A FF 12". Empty or
-    ''' odd-length input, or an error on any pair, gives "".
+    ''' odd-length input, or a pair that is not hex, gives "".
     ''' </summary>
     Public Function FormatHEXString(ByVal HexData As String) As String
         On Error Resume Next
@@ -471,7 +473,7 @@ Module Helper
                     TempHex = Mid(TempStr, (i * 2) + 1, 2)
                     If TempHex <> "" Then
                         TempVal = Val("&H" & TempHex)
-                        If Err.Number = 0 Then
+                        If Err.Number = 0 And TempHex Like "[0-9A-F][0-9A-F]" Then
                             Result &= TempHex & " "
                         Else
                             goErr = True

@@ -28,6 +28,7 @@ Public Class RSA_Class
     Public Function Save_Certificate_And_KeyBlob(ByRef NewCertificate() As Byte, ByRef NewPrivateKeyBlob() As Byte, ByRef PIN As String) As Boolean
         On Error Resume Next
         Save_Certificate_And_KeyBlob = keys.SaveCertificateAndKeyBlob(NewCertificate, NewPrivateKeyBlob, PIN)
+        If Save_Certificate_And_KeyBlob Then LastPrk = New Byte() {}
         Err.Clear()
     End Function
     Public Property Default_Certificate As Byte()
@@ -79,6 +80,7 @@ Public Class RSA_Class
             Dim strPath As String = ""
             If Connect_uSD() Then
                 CertificateStorePath(strPath)
+                If strPath <> "" And Right(strPath, 1) <> "\" Then strPath = strPath & "\"
                 If uSD.get_PublicKey(uSD.Application.EXTKey, "", modulus, exponent, PublicKeyBlob, PublicKeyPEM) Then
                     If ReturnPEM Then
                         PublicKey = PublicKeyPEM
@@ -109,6 +111,7 @@ Public Class RSA_Class
     Public Function ChangePrivateKeyPIN(Optional ByVal OLDPin As String = "", Optional ByVal NewPIN As String = "") As Boolean
         On Error Resume Next
         ChangePrivateKeyPIN = keys.ChangePIN(OLDPin, NewPIN)
+        If ChangePrivateKeyPIN Then LastPrk = New Byte() {}
         Err.Clear()
     End Function
     Public ReadOnly Property PrivateKey(Optional ByVal PIN As String = "", Optional ReturnPEM As Boolean = True) As Byte()
@@ -213,7 +216,7 @@ Public Class RSA_Class
         End If
         Err.Clear()
     End Function
-    Public Function SaveStringToFile(ByVal Data As String, ByVal FullPath As String, Optional ErrInfo As String = "") As Boolean
+    Public Function SaveStringToFile(ByVal Data As String, ByVal FullPath As String, Optional ByRef ErrInfo As String = "") As Boolean
         On Error Resume Next
         SaveStringToFile = Helper.SaveStringToFile(Data, FullPath, ErrInfo)
         If Not regi.FileExists(FullPath) Then SaveStringToFile = Helper.SaveStringToFile(Data, FullPath, ErrInfo)
@@ -254,7 +257,7 @@ Public Class RSA_Class
         Dim bKeys As Boolean = False
         Dim x509 As New X509Certificate(Key)
         If Err.Number() <> 0 Then
-            If Me.Connect_uSD Then
+            If Helper.KeyLength_PK(Key) < 1 AndAlso Me.Connect_uSD Then
                 Key = Me.Default_Certificate
                 Me.Disconnect_uSD()
             Else
@@ -427,7 +430,7 @@ Public Class RSA_Class
         Dim bKeys As Boolean = False
         Dim x509 As New X509Certificate(Key)
         If Err.Number() <> 0 Then
-            If Me.Connect_uSD Then
+            If Helper.KeyLength_PK(Key) < 1 AndAlso Me.Connect_uSD Then
                 Key = Me.Default_Certificate
                 Me.Disconnect_uSD()
             Else
@@ -652,23 +655,32 @@ Public Class RSA_Class
         On Error Resume Next
         Dim rbResult() As Byte = {}, temp() As Byte = {}, lLen As Long = 0
         Dim sigkindbuffer() As Byte = {}
+        Dim sigkind As Helper.PaddingType = Helper.PaddingType.null
         If RSAEncryptPUB(PublicKey, Signature, rbResult, Helper.PaddingType.null) Then
             lLen = rbResult.Length
             If (rbResult(rbResult.Length - 18) = 4) And (rbResult(rbResult.Length - 17) = 16) Then
                 ReDim sigkindbuffer(15)
                 Buffer.BlockCopy(rbResult, (rbResult.Length - 16), sigkindbuffer, 0, 16)
+                sigkind = Helper.PaddingType.md5
             ElseIf (rbResult(rbResult.Length - 22) = 4) And (rbResult(rbResult.Length - 21) = 20) Then
                 ReDim sigkindbuffer(19)
                 Buffer.BlockCopy(rbResult, (rbResult.Length - 20), sigkindbuffer, 0, 20)
+                sigkind = Helper.PaddingType.sha1
             ElseIf (rbResult(rbResult.Length - 34) = 4) And (rbResult(rbResult.Length - 33) = 32) Then
                 ReDim sigkindbuffer(31)
                 Buffer.BlockCopy(rbResult, (rbResult.Length - 32), sigkindbuffer, 0, 32)
+                sigkind = Helper.PaddingType.sha256
             ElseIf rbResult(rbResult.Length - 37) = 0 Then
                 ReDim sigkindbuffer(35)
                 Buffer.BlockCopy(rbResult, (rbResult.Length - 36), sigkindbuffer, 0, 36)
+                sigkind = Helper.PaddingType.shamd5
             Else
                 sigkindbuffer = rbResult
             End If
+            ' The hash counts only when the whole block is the signature padding that PadData builds for its kind.
+            temp = sigkindbuffer
+            Helper.PadData(temp, lLen, sigkind)
+            If sigkind <> Helper.PaddingType.null And Not temp.SequenceEqual(rbResult) Then sigkindbuffer = New Byte() {}
             ValidateSiganture = sigkindbuffer
         Else
             ValidateSiganture = temp

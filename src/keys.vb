@@ -5,7 +5,7 @@ Imports System.Security.Cryptography.X509Certificates
 
 Module keys
     Private MasterPIN As String = "1234"
-    Private KeyPath1 = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase)
+    Private KeyPath1 = Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath)
 
     Private PrivateASNKeyPath As String = ""
     Private PrivateBlobKeyPath As String = ""
@@ -162,6 +162,7 @@ Module keys
                     If File.Exists(PrivateASNKeyPath) Then File.Delete(PrivateASNKeyPath)
                     If File.Exists(PrivateBlobKeyPath) Then File.Delete(PrivateBlobKeyPath)
                     If File.Exists(KeyPath + "pk.dat") Then File.Delete(KeyPath + "pk.dat")
+                    KeyStatus = False
                 End If
 
                 If Not KeyStatus Then
@@ -247,6 +248,7 @@ Module keys
                                 End If
 
                                 rsaParams = Nothing
+                                RSAObj.Clear()
                                 RSAObj = Nothing
                             End If
                         End If
@@ -307,19 +309,21 @@ Module keys
                             If ASN.S_EnCrypt(PrivKeyASN, EncryptedPrivKey2, NEW_PIN_pwd, NEW_PIN_array) Then
                                 If EncryptedPrivKey2.Length > 0 And EncryptedPrivKey1.Length > 0 Then
                                     If Err.Number = 0 Then
-                                        'Make the switch 
-                                        If File.Exists(PrivateASNKeyPath) Then File.Delete(PrivateASNKeyPath)
-                                        If File.Exists(PrivateBlobKeyPath) Then File.Delete(PrivateBlobKeyPath)
+                                        'Make the switch once both new files are written
+                                        If WriteByteArray2File(EncryptedPrivKey1, PrivateASNKeyPath + ".new") And WriteByteArray2File(EncryptedPrivKey2, PrivateBlobKeyPath + ".new") Then
+                                            If File.Exists(PrivateASNKeyPath) Then File.Delete(PrivateASNKeyPath)
+                                            If File.Exists(PrivateBlobKeyPath) Then File.Delete(PrivateBlobKeyPath)
 
-                                        For x = 1 To 50
-                                            If Not File.Exists(PrivateASNKeyPath) And Not File.Exists(PrivateBlobKeyPath) Then
-                                                Exit For
-                                            End If
-                                            Thread.Sleep(100)
-                                        Next
+                                            For x = 1 To 50
+                                                If Not File.Exists(PrivateASNKeyPath) And Not File.Exists(PrivateBlobKeyPath) Then
+                                                    Exit For
+                                                End If
+                                                Thread.Sleep(100)
+                                            Next
 
-                                        WriteByteArray2File(EncryptedPrivKey1, PrivateASNKeyPath)
-                                        WriteByteArray2File(EncryptedPrivKey2, PrivateBlobKeyPath)
+                                            File.Move(PrivateASNKeyPath + ".new", PrivateASNKeyPath)
+                                            File.Move(PrivateBlobKeyPath + ".new", PrivateBlobKeyPath)
+                                        End If
 
                                         For x = 1 To 50
                                             If File.Exists(PrivateASNKeyPath) And File.Exists(PrivateBlobKeyPath) Then
@@ -483,10 +487,10 @@ Module keys
 
                                                 Thread.Sleep(500)
 
-                                                WriteByteArray2File(EncryptedKeyBlob1, PrivateASNKeyPath)
-                                                WriteByteArray2File(EncryptedKeyBlob2, PrivateBlobKeyPath)
-                                                WriteByteArray2File(ASN_PK, KeyPath + "pk.dat")
-                                                WriteByteArray2File(NewCertificate, KeyPath + "default.cer")
+                                                Dim Written As Boolean = WriteByteArray2File(EncryptedKeyBlob1, PrivateASNKeyPath)
+                                                Written = WriteByteArray2File(EncryptedKeyBlob2, PrivateBlobKeyPath) And Written
+                                                Written = WriteByteArray2File(ASN_PK, KeyPath + "pk.dat") And Written
+                                                Written = WriteByteArray2File(NewCertificate, KeyPath + "default.cer") And Written
                                                 RetValue = regi.RegReadHKLM("Software\\Selravio\\CSP", "InstallDir")
 
                                                 If RetValue <> "" Then
@@ -501,7 +505,7 @@ Module keys
                                                 ASN.CertInStore(Cert_Com.GetCertHashString())
                                                 Cert_Com = Nothing
                                                 Err.Clear()
-                                                SaveCertificateAndKeyBlob = True
+                                                SaveCertificateAndKeyBlob = Written
                                                 Err.Clear()
                                             End If
                                         End If

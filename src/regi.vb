@@ -14,7 +14,7 @@ Module regi
     ''' Taken from the assembly CodeBase. Several members append a trailing backslash to it in
     ''' place before use.
     ''' </summary>
-    Private AppPath = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName.CodeBase)
+    Private AppPath = Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName.CodeBase).LocalPath)
 
     Private SetCertDirDefault_RegLock As String = ""
 
@@ -175,7 +175,7 @@ Module regi
 
                 ' Falls back to the application folder. The result is either "" or ends in a
                 ' backslash.
-                If CSPInstallDir = "" Then CSPInstallDir = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().GetName.CodeBase)
+                If CSPInstallDir = "" Then CSPInstallDir = Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName.CodeBase).LocalPath)
 
                 If Not (CSPInstallDir = "") Then
                     If Not (Right(CSPInstallDir, 1) = "\") Then CSPInstallDir = CSPInstallDir & "\"
@@ -447,7 +447,7 @@ Module regi
         Dim FindKey As RegistryKey
         FindKey = Registry.LocalMachine
         FindKey = FindKey.OpenSubKey(key, True)
-        FindKey.SetValue(ValueName, Value)
+        FindKey.SetValue(ValueName, Value, RegistryValueKind.DWord)
         FindKey.Flush()
         FindKey.Close()
         FindKey = Nothing

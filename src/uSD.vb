@@ -10,7 +10,7 @@ Friend Module uSD
 
     Public LastPIN As String = ""
 
-    Private AppPath = Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase)
+    Private AppPath = Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase).LocalPath)
     Private uSD_Class As TCOSdriverLib.TCOSoperations
     Private ATR As String = ""
     Private BackupATR As String = ""
@@ -26,6 +26,7 @@ Friend Module uSD
     Private LastError As Long = 0
     Private Const MaxResponseLength As Integer = 512
     Private SerialNumberCache As String
+    Private SerialNumberReconnect As Boolean = False
 
     Private MapCache() As Byte = New Byte() {}
     Private CertificateCache() As Byte = New Byte() {}
@@ -430,8 +431,9 @@ Friend Module uSD
                 If Rsp.Length > 2 And Err.Number = 0 Then
                     ReDim ClearData(0 To Rsp.Length - 3)
                     Buffer.BlockCopy(Rsp, 0, ClearData, 0, Rsp.Length - 2)
-                    FB = ASN.strip_pkcs1_padding(ClearData)
-                    FB = True
+                    If ASN.strip_pkcs1_padding(ClearData) Then
+                        FB = True
+                    End If
                 Else
                     PINValidated = False
                     LastPIN = ""
@@ -659,6 +661,7 @@ Friend Module uSD
         If Connected Then
 
             For i = 1 To 40
+                ReadCmd = "00B3xx04LCData00"
                 RecPosStr = Hex(RecPos)
                 If Len(RecPosStr) Mod 2 Then RecPosStr = "0" & RecPosStr
                 Tagcontent = "54" & Right("00" & Hex(Len(RecPosStr) \ 2), 2) & RecPosStr
@@ -739,7 +742,7 @@ Friend Module uSD
                         Buffer.BlockCopy(Rsp, 0, Rsp2, 0, Rsp.Length - 2)
                         ReadRecord = Rsp2
                     Else
-                        ReadRecord = Cmd
+                        ReadRecord = New Byte() {}
                     End If
                 End If
             End If
@@ -1154,8 +1157,13 @@ Friend Module uSD
                     If LastError <> 0 Then
                         Reset()
                     End If
-                    Disconnect()
-                    Connect2Card()
+                    ' Connect2Card asks for the serial again; that inner call doesn't reconnect once more.
+                    If Not SerialNumberReconnect Then
+                        SerialNumberReconnect = True
+                        Disconnect()
+                        Connect2Card()
+                        SerialNumberReconnect = False
+                    End If
                     If Select_SimpleFile("2F02") Then
                         ReadBinaryResp = ReadBinary()
                         If ReadBinaryResp.Length > 2 Then

@@ -16,6 +16,8 @@ Public Class CardJob
         File.WriteAllText(Path.Combine(Card, "card.pin"), "4711")
         Dim Text As Byte() = Encoding.UTF8.GetBytes("RawRSA on the card")
         Dim Hash As Byte() = SHA1.Create().ComputeHash(Text)
+        Dim OtherBlob As Byte() = {}, OtherPublicBlob As Byte() = {}, OtherPublic As Byte() = {}, OtherPrivate As Byte() = {}
+        Store.NewKeyPair(RSA, OtherBlob, OtherPublicBlob, OtherPublic, OtherPrivate)
         Environment.SetEnvironmentVariable("TCOS_CARD", Card)
         Try
             Assert.True(RSA.Connect_uSD())
@@ -37,6 +39,12 @@ Public Class CardJob
             Assert.True(RSA.LoadCertificate("default", Loaded))
             Assert.Equal(Vectors.certSrvBuf, Loaded)
             Assert.True(RSA.FindCertificate("default"))
+            ' Another public key is used as given, and the card can't decrypt for it.
+            Assert.True(RSA.RSAEncryptPUB_1(OtherPublic, Text, Encrypted))
+            Dim Other As New RSACryptoServiceProvider
+            Other.ImportCspBlob(OtherBlob)
+            Assert.Equal(Text, Other.Decrypt(Encrypted, False))
+            Assert.False(RSA.RSADecryptPrivate(Key, Encrypted, Decrypted))
             RSA.Disconnect_uSD()
         Finally
             Environment.SetEnvironmentVariable("TCOS_CARD", Nothing)

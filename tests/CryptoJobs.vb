@@ -45,6 +45,12 @@ Public Class CryptoJobs
             Assert.Equal(128, Signature.Length)
             Assert.Equal(Hash, RSA.ValidateSiganture(Signature, Vectors.certSrvBuf))
         Next
+        ' A block without the signature's padding, 00 01 and FF filler, gives no hash.
+        Dim Block As Byte() = RSA.Random_Bytes(20), Forged As Byte() = {}
+        RSA.Pad_Data(Block, 128, 1)
+        Block(1) = 2
+        Assert.True(RSA.RSADecryptPRIV_1(Vectors.privkeySrvBuf, Block, Forged))
+        Assert.Empty(RSA.ValidateSiganture(Forged, Vectors.certSrvBuf))
     End Sub
 
     <Fact>

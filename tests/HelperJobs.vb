@@ -52,6 +52,10 @@ Public Class HelperJobs
         Assert.Equal(256L, RSA.KeyLength(PublicPEM))
         ' Unreadable bytes count as a 1024-bit key.
         Assert.Equal(128L, RSA.KeyLength(New Byte() {1, 2, 3}))
+        ' A certificate that doesn't parse is read from its key's algorithm pattern on.
+        Dim Broken As Byte() = Vectors.certSrvBuf.Clone()
+        Broken(0) = &H31
+        Assert.Equal(128L, RawRSA.Helper.Keylength_cer(Broken))
     End Sub
 
     <Fact>

@@ -55,6 +55,14 @@ Public Class KeyStoreJobs
         Assert.True(RSA.LoadPrivateKeyBlob(Blob, "2468"))
         Assert.Equal(PrivateBlob, Blob)
         Assert.NotEqual(PrivateBlob, File.ReadAllBytes(Store.StoreFile("PrivateKeyBLOB.dat")))
+        ' A certificate file that can't be written makes the save fail.
+        File.Delete(Store.StoreFile("default.cer"))
+        Directory.CreateDirectory(Store.StoreFile("default.cer"))
+        Try
+            Assert.False(RSA.Save_Certificate_And_KeyBlob(Vectors.certSrvBuf, PrivateBlob, "2468"))
+        Finally
+            Directory.Delete(Store.StoreFile("default.cer"))
+        End Try
     End Sub
 
     <Fact>
@@ -83,6 +91,7 @@ Public Class KeyStoreJobs
         Assert.False(RSA.ChangePrivateKeyPIN("1357", "8642"))
         Assert.True(RSA.Validate_PIN("2468"))
         Assert.True(RSA.ChangePrivateKeyPIN("2468", "8642"))
+        Assert.False(RSA.Validate_PIN("2468"))
         Dim Later As New RawRSA.RSA_Class
         Assert.Equal(PrivatePEM, Later.PrivateKey("8642"))
         Assert.Equal(PrivateBlob, Later.PrivateKey("8642", False))
