@@ -531,7 +531,6 @@ Module ASN
         Dim L1 As String
         Dim Pad3 As Byte
         Dim StreamEncrypt As New MemoryStream
-        Dim StreamDecrypt As New MemoryStream
         Dim Length As Long = 0
         Dim DesAlg As TripleDESCryptoServiceProvider
         Dim cs As CryptoStream
@@ -619,7 +618,6 @@ Module ASN
         Dim Pad1(23) As Byte
         Dim Pad2() As Byte
         Dim Pad3 As Byte
-        Dim StreamEncrypt As New MemoryStream
         Dim StreamDecrypt As New MemoryStream
         Dim DesAlg As TripleDESCryptoServiceProvider
         Dim cs As CryptoStream

@@ -731,10 +731,10 @@ Public Class RSA_Class
     End Function
     Private Function test1() As Boolean
         On Error Resume Next
-        Dim Pubkey() As Byte = {}, temp() As Byte = {}, pubBLOB() As Byte = {}, pubPEM() As Byte = {}
+        Dim Pubkey() As Byte = {}, pubBLOB() As Byte = {}, pubPEM() As Byte = {}
         Dim HashMD5Data() As Byte = {}, HashSHA1Data() As Byte = {}, HashSHA256Data() As Byte = {}, HashMD5SHA1Data() As Byte = {}
         Dim rbMD5() As Byte = {}, rbSHA1() As Byte = {}, rbSHA256() As Byte = {}, rbMD5SHA1() As Byte = {}
-        Dim ResultData() As Byte = {}, prkBLOB() As Byte = {}, prkPEM() As Byte = {}, Data() As Byte = {}, SignedHashData() As Byte = {}
+        Dim prkBLOB() As Byte = {}, prkPEM() As Byte = {}, Data() As Byte = {}
         Data = {1, 1, 2, 3, 4, 5, 6, 7, 8, 9, 1, 1, 2, 3, 4, 5, 6, 7, 8, 9, 1, 1, 2, 3, 4, 5, 6, 7, 8, 9, 1, 1, 2, 3, 4, 5, 6, 7, 8, 9}
         HashSHA1Data = {1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 1, 2, 3, 4, 5, 6, 7, 8, 9, 20}
         HashSHA256Data = {1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 11, 12, 13, 14, 15, 16, 17, 18, 19, 20, 21, 22, 23, 24, 25, 26, 27, 28, 29, 30, 31, 34}
@@ -792,8 +792,8 @@ Public Class RSA_Class
     Public Function test3() As Boolean
         On Error Resume Next
         Dim Pubkey() As Byte = {}, AName(2) As Byte, prkPIN() As Byte = {}
-        Dim strPrivatePIN As String = "", ascertload As String = "", rbNoCert() As Byte = {}
-        Dim ModulusPK() As Byte = {}, PublicExponentPK() As Byte = {}, PK_MY_PEM() As Byte = {}
+        Dim ascertload As String = "", rbNoCert() As Byte = {}
+        Dim PK_MY_PEM() As Byte = {}
         Dim uSDapp As uSD.Application
         Dim ExtCert() As Byte = {}, fing As String
         Dim PK_EXT_M() As Byte = {}, PK_EXT_EXP() As Byte = {}, PK_EXT_PEM() As Byte = {}, PK_EXT_BLOB() As Byte = {}
@@ -806,7 +806,7 @@ Public Class RSA_Class
 
 
         Dim Data() As Byte = {1, 1, 2, 3, 4, 5, 6, 7, 8, 9, 1, 1, 2, 3, 4, 5, 6, 7, 8, 9, 1, 1, 2, 3, 4, 5, 6, 7, 8, 9, 1, 1, 2, 3, 4, 5, 6, 7, 8, 9}
-        Dim ResultData() As Byte = {}, prvkey() As Byte = {}
+        Dim ResultData() As Byte = {}
         Dim bEncryptOK As Boolean = False, bDecryptOK As Boolean = False
 
         Dim rbPublicPEM() As Byte = {}, rbPrivatePEM() As Byte = {}, rbPubToVerify() As Byte = {}, rbSiganture() As Byte = {}

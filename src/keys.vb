@@ -111,7 +111,6 @@ Module keys
     Public ReadOnly Property Private_Key(ByVal PIN As String, Optional ByVal ReturnPEM As Boolean = True) As Byte()
         Get
             On Error Resume Next
-            Dim PubKeyBlob() As Byte = {}
             Dim PrivKeyBlob() As Byte = {}
             Dim DummyArray() As Byte = {}
             Dim PrivKeyASN() As Byte = {}
@@ -434,13 +433,11 @@ Module keys
         Dim EncryptedKeyBlob2() As Byte = {}
         Dim RetValue As String = ""
         Dim x As Long = 0
-        Dim y As Long = 0
         Dim pub_key_blob() As Byte = {}
         Dim ASN_PK() As Byte = {}
         Dim ASN_PRK() As Byte = {}
         Dim PW_array(7) As Byte
         Dim new_IV(23) As Byte
-        Dim DummyArray() As Byte = {}
         SaveCertificateAndKeyBlob = False
 
         PrivateASNKeyPath = (KeyPath + "PrivateASNKey.dat")

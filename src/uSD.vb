@@ -211,7 +211,6 @@ Friend Module uSD
     Private Function SelectTCKey() As Boolean
         On Error Resume Next
         Dim SelectAPP As String = "00A4040C"
-        Dim CommandOK As Boolean = False
 
         Dim Cmd() As Byte = New Byte() {}
         Dim Response() As Byte = New Byte() {}
@@ -258,7 +257,6 @@ Friend Module uSD
     Private Function SelectEXTKey() As Boolean
         On Error Resume Next
         Dim SelectAPP As String = "00A4040C"
-        Dim CommandOK As Boolean = False
 
         Dim Cmd() As Byte = New Byte() {}
         Dim Response() As Byte = New Byte() {}
@@ -389,9 +387,7 @@ Friend Module uSD
 
         Dim SelectCMD As String = ""
         Dim Cmd() As Byte = New Byte() {}
-        Dim result As String = ""
         Dim Rsp() As Byte = New Byte() {}
-        Dim Actualpackage() As Byte = New Byte() {}
 
         Dim String_EncryptedData As String = ""
         Dim FB As Boolean
@@ -451,7 +447,6 @@ Friend Module uSD
         Dim Cmd() As Byte = New Byte() {}
         Dim rsp() As Byte = New Byte() {}
         Dim SelectCMD As String = ""
-        Dim Algo_ID As String = ""
 
         Dim String_hash As String = ""
         Dim SourceHash() As Byte = Hash
@@ -464,9 +459,7 @@ Friend Module uSD
 
         Dim CardKeyID As String = ""
 
-        Dim result As String = ""
         Dim FB As Boolean = False
-        Dim ActualPackage() As Byte = New Byte() {}
         Dim Sig() As Byte = New Byte() {}
 
         Signature = rsp
@@ -563,8 +556,6 @@ Friend Module uSD
     End Function
     Public Function Read_EF_DIR() As Boolean
         On Error Resume Next
-        Dim selectCMD As String = ""
-        Dim cmd() As Byte = New Byte() {}
         Dim rsp() As Byte = New Byte() {}
         Dim i As Long = 0
 
@@ -590,7 +581,6 @@ Friend Module uSD
     Public Function get_PublicKey(ByVal KeyApp As Application, ByVal FileID As String, ByRef Modulus() As Byte, ByRef Exponent() As Byte, ByRef PKBlob() As Byte, ByRef PKPEM() As Byte) As Boolean
         On Error Resume Next
         Dim RSA_Key2 As Byte() = New Byte() {}
-        Dim OID As String = ""
         Dim PK_Modulus As Byte() = New Byte() {}
         Dim FB As Boolean = False
         If KeyApp = Application.EXTKey Or KeyApp = Application.TCKEY Then
@@ -652,7 +642,6 @@ Friend Module uSD
         RecPosStr = "00"
         Dim DataOffset As Long = 0
         Dim RecData(0 To 1024 * 10) As Byte
-        Dim j As Long = 0
         Dim TIndex As Long = 0
         Dim Rsp() As Byte = New Byte() {}
         Dim ReturnARR() As Byte = New Byte() {}
@@ -920,7 +909,6 @@ Friend Module uSD
         Get
             On Error Resume Next
             Dim Result() As Byte = New Byte() {}
-            Dim sResult As String = ""
             If MapCache.Length < 10 Then
                 If Not Connected Then Connect2Card()
                 If Connected Then
@@ -944,7 +932,6 @@ Friend Module uSD
         Get
             On Error Resume Next
             Dim Result() As Byte = New Byte() {}
-            Dim sResult As String = ""
             If Not Connected Then Connect2Card()
             If Connected Then
                 If Not LastAPP = "MSCP" Then SelectMSCP()
@@ -964,7 +951,6 @@ Friend Module uSD
         Get
             On Error Resume Next
             Dim Result() As Byte = New Byte() {}
-            Dim sResult As String = ""
             If Not Connected Then Connect2Card()
             If Connected Then
                 If Not LastAPP = "MSCP" Then SelectMSCP()
@@ -983,7 +969,6 @@ Friend Module uSD
         Get
             On Error Resume Next
             Dim Result() As Byte = New Byte() {}
-            Dim sResult As String = ""
             If Not Connected Then Connect2Card()
             If Connected Then
                 If Not LastAPP = "MSCP" Then SelectMSCP()
@@ -1003,9 +988,7 @@ Friend Module uSD
         Get
             On Error Resume Next
             Dim Result() As Byte = New Byte() {}
-            Dim perr As String = ""
             Dim File_cert() As Byte = New Byte() {}
-            Dim File_pub As Byte() = New Byte() {}
             Dim RSA_Key2 As Byte() = New Byte() {}
             Dim File_Modulus2 As Byte() = New Byte() {}
             Dim PKblob() As Byte = New Byte() {}
@@ -1071,7 +1054,6 @@ Friend Module uSD
         Get
             On Error Resume Next
             Dim Result() As Byte = New Byte() {}
-            Dim ResultARR() As Byte = New Byte() {}
             Dim i As Long = 0
             Dim sResult As String = ""
             Dim sResult2 As String = ""
@@ -1200,7 +1182,6 @@ Friend Module uSD
         Dim Rsp() As Byte = New Byte() {}
         Dim ReadStr As String = ""
         Dim TruncatedResp() As Byte = New Byte() {}
-        Dim ReturnArray() As Byte = Cmd
 
         For i = 1 To 40
             Dim xx As String = Left(Right("0000" & Hex(BalCount), 4), 2)
