@@ -214,7 +214,6 @@ Module ASN
 
     Public Function MakePublicBlob(ByRef Modulus() As Byte, ByRef Exponent() As Byte, ByRef PKBlob() As Byte) As Boolean
         On Error Resume Next
-        Dim test As String = ""
         Dim i As Long = 0
         Dim ret As Boolean = False
         Dim rsa As New RSACryptoServiceProvider(Modulus.Length * 8)
@@ -238,7 +237,6 @@ Module ASN
             rsa.ImportParameters(RSAParam)
             If Err.Number = 0 Then
                 PKBlob = rsa.ExportCspBlob(False)
-                test = rsa.PublicOnly
                 If PKBlob.Length > 10 And Err.Number = 0 Then
                     If Err.Number = 0 Then
                         ret = True
@@ -297,7 +295,6 @@ Module ASN
         Dim PrivateKeySize As Long = 0
         Dim Exponent As Long = 0
         Dim modul, dp, dq, invq, d, p, q, exp, pub, pem As String
-        Dim U32_byte(3) As Byte
 
         Dim rsa As New RSACryptoServiceProvider
         Dim RSAParam As RSAParameters
@@ -329,8 +326,6 @@ Module ASN
                 If Err.Number = 0 Then
                     PrivateKeyOK = True
                     PublicKeyOK = True
-                    Buffer.BlockCopy(PrivateKeyBlob, 12, U32_byte, 0, 4)
-                    U32_byte = U32_byte.Reverse
                     PrivateKeySize = RSAParam.Modulus.Length * 8
                     Exponent = ByteArray2Long(RSAParam.Exponent)
                     If PublicKeyBlob.Length < 10 Then PublicKeyBlob = rsa.ExportCspBlob(False)
@@ -349,8 +344,6 @@ Module ASN
             If PublicKeyBlob(0) = 6 And PublicKeyBlob(8) = 82 And PublicKeyBlob(9) = 83 And PublicKeyBlob(10) = 65 And PublicKeyBlob(11) = 49 Then
                 If Err.Number = 0 Then
                     PublicKeyOK = True
-                    Buffer.BlockCopy(PublicKeyBlob, 12, U32_byte, 0, 4)
-                    U32_byte = U32_byte.Reverse
                     PrivateKeySize = RSAParam.Modulus.Length * 8
                     Exponent = ByteArray2Long(RSAParam.Exponent)
                 End If
@@ -360,20 +353,16 @@ Module ASN
         If PrivateKeySize > 0 And Exponent <> 0 And (PublicKeyOK = True Or PrivateKeyOK = True) Then
             Err.Clear()
             If RSAParam.Modulus.Length > 0 Then
-                Dim mod1(RSAParam.Modulus.Length - 1) As Byte
-                mod1 = RSAParam.Modulus
                 If Err.Number = 0 Then
-                    modul = Replace(Helper.Byte2HEX(mod1), " ", "")
-                    If mod1(0) > 127 Then modul = "00" & modul
+                    modul = Replace(Helper.Byte2HEX(RSAParam.Modulus), " ", "")
+                    If RSAParam.Modulus(0) > 127 Then modul = "00" & modul
                     AddHEXHeader(modul, "02")
                 End If
             End If
             Err.Clear()
             If RSAParam.Exponent.Length > 0 Then
                 If Err.Number = 0 Then
-                    Dim mod1(RSAParam.Exponent.Length - 1) As Byte
-                    mod1 = RSAParam.Exponent
-                    exp = Replace(Helper.Byte2HEX(mod1), " ", "")
+                    exp = Replace(Helper.Byte2HEX(RSAParam.Exponent), " ", "")
                     AddHEXHeader(exp, "02")
                 End If
             End If
@@ -395,60 +384,48 @@ Module ASN
                     Err.Clear()
                     If RSAParam.D.Length > 0 Then
                         If Err.Number = 0 Then
-                            Dim mod1(RSAParam.D.Length - 1) As Byte
-                            mod1 = RSAParam.D
-                            d = Replace(Helper.Byte2HEX(mod1), " ", "")
-                            If mod1(0) > 127 Then d = "00" & d
+                            d = Replace(Helper.Byte2HEX(RSAParam.D), " ", "")
+                            If RSAParam.D(0) > 127 Then d = "00" & d
                             AddHEXHeader(d, "02")
                         End If
                     End If
                     Err.Clear()
                     If RSAParam.P.Length > 0 Then
                         If Err.Number = 0 Then
-                            Dim mod1(RSAParam.P.Length - 1) As Byte
-                            mod1 = RSAParam.P
-                            p = Replace(Helper.Byte2HEX(mod1), " ", "")
-                            If mod1(0) > 127 Then p = "00" & p
+                            p = Replace(Helper.Byte2HEX(RSAParam.P), " ", "")
+                            If RSAParam.P(0) > 127 Then p = "00" & p
                             AddHEXHeader(p, "02")
                         End If
                     End If
                     Err.Clear()
                     If RSAParam.Q.Length > 0 Then
                         If Err.Number = 0 Then
-                            Dim mod1(RSAParam.Q.Length - 1) As Byte
-                            mod1 = RSAParam.Q
-                            q = Replace(Helper.Byte2HEX(mod1), " ", "")
-                            If mod1(0) > 127 Then q = "00" & q
+                            q = Replace(Helper.Byte2HEX(RSAParam.Q), " ", "")
+                            If RSAParam.Q(0) > 127 Then q = "00" & q
                             AddHEXHeader(q, "02")
                         End If
                     End If
                     Err.Clear()
                     If RSAParam.DP.Length > 0 Then
                         If Err.Number = 0 Then
-                            Dim mod1(RSAParam.DP.Length - 1) As Byte
-                            mod1 = RSAParam.DP
-                            dp = Replace(Helper.Byte2HEX(mod1), " ", "")
-                            If mod1(0) > 127 Then dp = "00" & dp
+                            dp = Replace(Helper.Byte2HEX(RSAParam.DP), " ", "")
+                            If RSAParam.DP(0) > 127 Then dp = "00" & dp
                             AddHEXHeader(dp, "02")
                         End If
                     End If
                     Err.Clear()
                     If RSAParam.DQ.Length > 0 Then
                         If Err.Number = 0 Then
-                            Dim mod1(RSAParam.DQ.Length - 1) As Byte
-                            mod1 = RSAParam.DQ
-                            dq = Replace(Helper.Byte2HEX(mod1), " ", "")
-                            If mod1(0) > 127 Then dq = "00" & dq
+                            dq = Replace(Helper.Byte2HEX(RSAParam.DQ), " ", "")
+                            If RSAParam.DQ(0) > 127 Then dq = "00" & dq
                             AddHEXHeader(dq, "02")
                         End If
                     End If
                     Err.Clear()
                     If RSAParam.InverseQ.Length > 0 Then
                         If Err.Number = 0 Then
-                            Dim mod1(RSAParam.InverseQ.Length - 1) As Byte
-                            mod1 = RSAParam.InverseQ
-                            invq = Replace(Helper.Byte2HEX(mod1), " ", "")
-                            If mod1(0) > 127 Then invq = "00" & invq
+                            invq = Replace(Helper.Byte2HEX(RSAParam.InverseQ), " ", "")
+                            If RSAParam.InverseQ(0) > 127 Then invq = "00" & invq
                             AddHEXHeader(invq, "02")
                         End If
                     End If
@@ -508,14 +485,12 @@ Module ASN
 
         rsaEncryption = org & rsaEncryption & "A3133011300F0603551D1301010104053003010100"
         AddHEXHeader(rsaEncryption, "30")
-        test = rsaEncryption & "300D06092A864886F70D0101050500038181006CAFB31B5B80B926D63F71D7C69505E37A78B9347CDAE636FB65A724BEA82A0AD79051316DDD6E8A887E87E908B54FD73C5447650CBABD2BE7378E61882161A76EF5155FDD1790916DA522321F5E1CB4E0CCCF0E4AB71C99789F50736B9FAB73AB2A2FBAE614D67368149D75343906ECE34FC4C26D5EC4A0334743269A01D849"
+        test = rsaEncryption & seq
 
         AddHEXHeader(test, "30")
 
 
-        Dim tp() As Byte = Helper.HEX2Byte(test)
-
-        GetFakeCertifikate = tp
+        GetFakeCertifikate = Helper.HEX2Byte(test)
         Err.Clear()
     End Function
 #End Region
@@ -529,7 +504,6 @@ Module ASN
         Dim Pad1() As Byte
         Dim Pad2() As Byte
         Dim L1 As String
-        Dim Pad3 As Byte
         Dim StreamEncrypt As New MemoryStream
         Dim Length As Long = 0
         Dim DesAlg As TripleDESCryptoServiceProvider
@@ -591,8 +565,7 @@ Module ASN
         Data(Len(L1)) = &HFF
         Buffer.BlockCopy(InputData, 0, Data, Len(L1) + 1, InputData.Length)
         For Counter = 0 To 7
-            Pad3 = Pad2(Counter)
-            Pad1(((Counter + 1) * 3) - 1) = Pad3
+            Pad1(((Counter + 1) * 3) - 1) = Pad2(Counter)
         Next
         DesAlg = New TripleDESCryptoServiceProvider
         cs = New CryptoStream(StreamEncrypt, DesAlg.CreateEncryptor(Pad1, Pad2), CryptoStreamMode.Write)
@@ -617,7 +590,6 @@ Module ASN
         Dim EMPTY() As Byte = {}
         Dim Pad1(23) As Byte
         Dim Pad2() As Byte
-        Dim Pad3 As Byte
         Dim StreamDecrypt As New MemoryStream
         Dim DesAlg As TripleDESCryptoServiceProvider
         Dim cs As CryptoStream
@@ -665,8 +637,7 @@ Module ASN
             Buffer.BlockCopy(PIN, 0, Pad2, 0, Pad2.Length)
         End If
         For Counter = 0 To 7
-            Pad3 = Pad2(Counter)
-            Pad1(((Counter + 1) * 3) - 1) = Pad3
+            Pad1(((Counter + 1) * 3) - 1) = Pad2(Counter)
         Next
         DesAlg = New TripleDESCryptoServiceProvider
         cs = New CryptoStream(StreamDecrypt, DesAlg.CreateDecryptor(Pad1, Pad2), CryptoStreamMode.Write)

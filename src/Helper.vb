@@ -431,14 +431,12 @@ Module Helper
         On Error Resume Next
         Dim i As Long
         Dim Result As String = ""
-        Dim TempLength As Long
         If B_Array.Length > 0 Then
             For i = 0 To B_Array.Length - 1
                 Result += UCase(Right("00" & Hex(B_Array(i)).PadLeft(2, "0"), 2))
             Next i
         End If
         Err.Clear()
-        TempLength = Len(Result)
         Return Result
     End Function
     Private LastHexData As String

@@ -152,9 +152,7 @@ Public Class RSA_Class
                     PrivateKey = rbPrivateKey
                 End If
             Else
-                Dim strfake As String = PIN
                 PrivateKey = keys.Private_Key(PIN, ReturnPEM)
-                PIN = strfake
                 If PrivateKey.Length > 10 Then
                     If Err.Number = 0 Then bUsedPin = True Else bUsedPin = False
                 Else
@@ -162,9 +160,7 @@ Public Class RSA_Class
                 End If
                 If Not bUsedPin Then
                     Thread.Sleep(333)
-                    strfake = PIN
                     PrivateKey = keys.Private_Key(PIN, ReturnPEM)
-                    PIN = strfake
                 End If
                 Err.Clear()
 
@@ -245,8 +241,7 @@ Public Class RSA_Class
     End Function
     Public Function KeyLength(ByRef cert As Byte()) As Long
         On Error Resume Next
-        Dim lLen As Long = Helper.Keylength_cer(cert)
-        KeyLength = lLen
+        KeyLength = Helper.Keylength_cer(cert)
         If Not Err.Number = 0 Or KeyLength < 250 Then
             KeyLength = 128
         End If
@@ -853,7 +848,6 @@ Public Class RSA_Class
     End Function
     Public Function LoadCertificate(ByVal CertName As String, ByRef cert As Byte()) As Boolean
         On Error Resume Next
-        Dim dummyname As String = CertName
         If CertName = "" Then CertName = "default.cer"
         LoadCertificate = False
         If Me.Connect_uSD Then
@@ -867,7 +861,6 @@ Public Class RSA_Class
         Else
             LoadCertificate = regi.Load_Certificate(CertName, cert)
         End If
-        CertName = dummyname
         Err.Clear()
     End Function
     Public Function FindCertificate(ByVal CertName As String) As Boolean

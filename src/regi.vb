@@ -559,15 +559,11 @@ Module regi
                                 fileDate = System.IO.File.GetCreationTime("\Windows\" & COMName)
                                 fileDate2 = System.IO.File.GetCreationTime(AppPath2 & COMName)
 
-                                Dim XX As Double
-
-                                ' Positive when the copy beside the application was created
-                                ' later than the installed one. Example: an app copy created 5
-                                ' minutes after the installed file gives 5, so it is
+                                ' DateDiff is positive when the copy beside the application was
+                                ' created later than the installed one. Example: an app copy
+                                ' created 5 minutes after the installed file gives 5, so it is
                                 ' reinstalled. A gap of one minute or less is not.
-                                XX = DateDiff(DateInterval.Minute, fileDate, fileDate2)
-
-                                If XX > 1 Then Instalar = True
+                                If DateDiff(DateInterval.Minute, fileDate, fileDate2) > 1 Then Instalar = True
                             End If
                         End If
 
