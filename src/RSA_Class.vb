@@ -121,7 +121,7 @@ Public Class RSA_Class
             Dim rbPrivateKey() As Byte = {}
             Dim bUsedPin As Boolean = False
             Dim bExTry As Boolean = False
-            Dim rbFak() As Byte = {}
+            Dim rbPIN() As Byte = {}
             Dim lLoop As Long = 0
             Dim strPath As String = ""
             Err.Clear()
@@ -132,12 +132,12 @@ Public Class RSA_Class
                     LastPrkPIN = PIN
                     uSD.LastPIN = PIN
 
-                    ReDim rbFak(Len(PIN) - 1)
+                    ReDim rbPIN(Len(PIN) - 1)
                     For lLoop = 0 To Len(PIN) - 1
-                        rbFak(lLoop) = Asc(Mid(PIN, lLoop + 1, 1))
+                        rbPIN(lLoop) = Asc(Mid(PIN, lLoop + 1, 1))
                     Next
 
-                    PrivateKey = rbFak
+                    PrivateKey = rbPIN
 
                     CertificateStorePath(strPath)
                     If Not strPath = "" Then
@@ -340,14 +340,14 @@ Public Class RSA_Class
         On Error Resume Next
         Dim rbModulus() As Byte = {}
         Dim Datapadding As Helper.PaddingType = Helper.PaddingType.rnd
-        Dim rbUnknown() As Byte = {}
+        Dim rbPubPEM() As Byte = {}
         Dim rbExpo() As Byte = {}, rbPubBLOB() As Byte = {}
         Dim lKeylength As Long = Helper.KeyLength_PK(Key)
         Dim dummy() As Byte = {0}
         Dim ResultBuffer(lKeylength - 1) As Byte
         Dim RSA As New RSAhandlerLib.RSAclass
         Dim bKeys As Boolean = False
-        Dim strfake As String = ""
+        Dim strPass As String = ""
         Dim Res As Integer
         Dim Decrypted As Boolean = False
 
@@ -357,7 +357,7 @@ Public Class RSA_Class
         If Me.Connect_uSD Then
             If Not Data.Length = lKeylength Then
                 If lKeylength < 1000 Then
-                    If uSD.get_PublicKey(uSD.Application.EXTKey, "", rbModulus, rbExpo, rbPubBLOB, rbUnknown) Then
+                    If uSD.get_PublicKey(uSD.Application.EXTKey, "", rbModulus, rbExpo, rbPubBLOB, rbPubPEM) Then
                         lKeylength = rbModulus.Length
                     End If
                 End If
@@ -368,12 +368,12 @@ Public Class RSA_Class
                 End If
                 ASN.Normalize(Data, lKeylength)
             End If
-            If strfake = "" Then strfake = LastPrkPIN
-            If strfake = "" Then strfake = CardPIN
-            If strfake = "" Then
-                If (Key.Length > 3) And (Key.Length < 12) Then ASN.ByteArray2String(Key, strfake)
+            If strPass = "" Then strPass = LastPrkPIN
+            If strPass = "" Then strPass = CardPIN
+            If strPass = "" Then
+                If (Key.Length > 3) And (Key.Length < 12) Then ASN.ByteArray2String(Key, strPass)
             End If
-            Decrypted = uSD.Decrypt(uSD.Application.EXTKey, "", strfake, Data, ResultData)
+            Decrypted = uSD.Decrypt(uSD.Application.EXTKey, "", strPass, Data, ResultData)
             Disconnect_uSD()
         Else
 
@@ -486,9 +486,9 @@ Public Class RSA_Class
         Dim dummy() As Byte = {0}
 
         Dim lKeylength As Long = Helper.KeyLength_PK(Key)
-        Dim rbExpo() As Byte = {}, rbPubBLOB() As Byte = {}, rbUnknown() As Byte = {}
+        Dim rbExpo() As Byte = {}, rbPubBLOB() As Byte = {}, rbPubPEM() As Byte = {}
         Dim rbModulus() As Byte = {}
-        Dim strPath As String = ""
+        Dim strPass As String = ""
 
         Dim ResultBuffer(lKeylength - 1) As Byte
         Dim RSA As New RSAhandlerLib.RSAclass
@@ -501,7 +501,7 @@ Public Class RSA_Class
         If Me.Connect_uSD Then
             If Not Data.Length = lKeylength Then
                 If lKeylength < 1000 Then
-                    If uSD.get_PublicKey(uSD.Application.EXTKey, "", rbModulus, rbExpo, rbPubBLOB, rbUnknown) Then
+                    If uSD.get_PublicKey(uSD.Application.EXTKey, "", rbModulus, rbExpo, rbPubBLOB, rbPubPEM) Then
                         lKeylength = rbModulus.Length
                     End If
                 End If
@@ -512,12 +512,12 @@ Public Class RSA_Class
                 End If
                 ASN.Normalize(Data, lKeylength)
             End If
-            If strPath = "" Then strPath = LastPrkPIN
-            If strPath = "" Then strPath = CardPIN
-            If strPath = "" Then
-                If (Key.Length > 3) And (Key.Length < 13) Then ASN.ByteArray2String(Key, strPath)
+            If strPass = "" Then strPass = LastPrkPIN
+            If strPass = "" Then strPass = CardPIN
+            If strPass = "" Then
+                If (Key.Length > 3) And (Key.Length < 13) Then ASN.ByteArray2String(Key, strPass)
             End If
-            Decrypted = uSD.Decrypt(uSD.Application.EXTKey, "", strPath, Data, ResultData)
+            Decrypted = uSD.Decrypt(uSD.Application.EXTKey, "", strPass, Data, ResultData)
             Disconnect_uSD()
         Else
 
@@ -688,11 +688,11 @@ Public Class RSA_Class
         Dim ResultDataPIN() As Byte = {}, ResultDataSKPIN() As Byte = {}
 
         Dim cert() As Byte = {}
-        Dim PIN As String = ""
+        Dim strSerial As String = ""
         Dim rbPRK() As Byte = {}
-        Dim rbPubkey() As Byte = {}, rbPRkkey() As Byte = {}
+        Dim rbPubkey() As Byte = {}, rbPubBlob() As Byte = {}
         cert = Default_Certificate
-        PIN = Certificate_Serial(cert)
+        strSerial = Certificate_Serial(cert)
         Default_Certificate = cert
         rbPRK = keys.Private_Key("000000", False)
 
@@ -722,7 +722,7 @@ Public Class RSA_Class
         End If
 
         rbPubkey = PublicKey(True)
-        rbPRkkey = PublicKey(False)
+        rbPubBlob = PublicKey(False)
     End Function
     Private Function test1() As Boolean
         On Error Resume Next
@@ -790,7 +790,7 @@ Public Class RSA_Class
         Dim ascertload As String = "", rbNoCert() As Byte = {}
         Dim PK_MY_PEM() As Byte = {}
         Dim uSDapp As uSD.Application
-        Dim ExtCert() As Byte = {}, fing As String
+        Dim ExtCert() As Byte = {}, strCardSerial As String
         Dim PK_EXT_M() As Byte = {}, PK_EXT_EXP() As Byte = {}, PK_EXT_PEM() As Byte = {}, PK_EXT_BLOB() As Byte = {}
 
         'Hash dummies
@@ -817,7 +817,7 @@ Public Class RSA_Class
         Pubkey = Me.Default_Certificate
         Me.Default_Certificate = Pubkey
         ascertload = Me.Certificate_Serial(rbNoCert)
-        fing = uSD.CardSerial
+        strCardSerial = uSD.CardSerial
         uSDapp = uSD.Application.EXTKey
         ExtCert = uSD.Certificate(uSDapp, "81")
         PK_MY_PEM = Me.PublicKey

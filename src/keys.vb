@@ -5,7 +5,7 @@ Imports System.Security.Cryptography.X509Certificates
 
 Module keys
     Private MasterPIN As String = "1234"
-    Private KeyPath1 = Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath)
+    Private AppPath = Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetExecutingAssembly().GetName().CodeBase).LocalPath)
 
     Private PrivateASNKeyPath As String = ""
     Private PrivateBlobKeyPath As String = ""
@@ -55,7 +55,7 @@ Module keys
             If Cert_Path <> "" Then If Right(Cert_Path, 1) <> "\" Then Cert_Path = Cert_Path & "\"
 
             If Cert_Path = "" Then Cert_Path = Trim(regi.RegReadHKLM("Software\\Selravio", "CertificateStore"))
-            If Cert_Path = "" Then Cert_Path = KeyPath1
+            If Cert_Path = "" Then Cert_Path = AppPath
 
             If Cert_Path <> "" Then If Right(Cert_Path, 1) <> "\" Then Cert_Path = Cert_Path & "\"
 
@@ -114,7 +114,7 @@ Module keys
             Dim PrivKeyBlob() As Byte = {}
             Dim DummyArray() As Byte = {}
             Dim PrivKeyASN() As Byte = {}
-            Dim ASN_Struct_PrivKey() As Byte = {}
+            Dim PubKeyBlob() As Byte = {}
             Dim PIN_array(7) As Byte
             Dim PIN_pwd(23) As Byte
             Dim EncryptedPrivKey() As Byte = {}
@@ -225,7 +225,7 @@ Module keys
                                 RSAObj = New RSACryptoServiceProvider
                                 RSAObj.ImportCspBlob(ASN_Priv)
                                 rsaParams = RSAObj.ExportParameters(True)
-                                ASN_Struct_PrivKey = RSAObj.ExportCspBlob(False)
+                                PubKeyBlob = RSAObj.ExportCspBlob(False)
 
                                 If Err.Number = 0 Then
                                     If rsaParams.Modulus.Length * 8 > 1000 Then
@@ -237,8 +237,8 @@ Module keys
                                             Err.Clear()
 
                                             If Not File.Exists(KeyPath + "pk.dat") Then
-                                                If ASN_Struct_PrivKey.Length > 10 Then
-                                                    If Err.Number = 0 Then WriteByteArray2File(ASN_Struct_PrivKey, KeyPath + "pk.dat")
+                                                If PubKeyBlob.Length > 10 Then
+                                                    If Err.Number = 0 Then WriteByteArray2File(PubKeyBlob, KeyPath + "pk.dat")
                                                 End If
                                             End If
 
@@ -270,8 +270,8 @@ Module keys
     End Property
     Public Function ChangePIN(ByVal OLDPin As String, ByVal NewPIN As String) As Boolean
         On Error Resume Next
-        Dim PrivKey() As Byte = {}
         Dim PrivKeyASN() As Byte = {}
+        Dim PrivKeyBlob() As Byte = {}
         Dim NEW_PIN_array(7) As Byte
         Dim NEW_PIN_pwd(23) As Byte
         Dim EncryptedPrivKey1() As Byte = {}
@@ -295,17 +295,17 @@ Module keys
             If NewPIN = "" Then NewPIN = MasterPIN
 
             If OLDPin <> NewPIN Then
-                PrivKey = Private_Key(OLDPin)
-                PrivKeyASN = Private_Key(OLDPin, False)
+                PrivKeyASN = Private_Key(OLDPin)
+                PrivKeyBlob = Private_Key(OLDPin, False)
 
-                If PrivKey.Length > 0 And PrivKeyASN.Length > 0 Then
+                If PrivKeyASN.Length > 0 And PrivKeyBlob.Length > 0 Then
                     If Err.Number = 0 Then
                         For x = 1 To Len(NewPIN)
                             NEW_PIN_array(x - 1) = CLng(Mid(NewPIN, x, 1))
                         Next
 
-                        If ASN.S_EnCrypt(PrivKey, EncryptedPrivKey1, NEW_PIN_pwd, NEW_PIN_array) Then
-                            If ASN.S_EnCrypt(PrivKeyASN, EncryptedPrivKey2, NEW_PIN_pwd, NEW_PIN_array) Then
+                        If ASN.S_EnCrypt(PrivKeyASN, EncryptedPrivKey1, NEW_PIN_pwd, NEW_PIN_array) Then
+                            If ASN.S_EnCrypt(PrivKeyBlob, EncryptedPrivKey2, NEW_PIN_pwd, NEW_PIN_array) Then
                                 If EncryptedPrivKey2.Length > 0 And EncryptedPrivKey1.Length > 0 Then
                                     If Err.Number = 0 Then
                                         'Make the switch once both new files are written
@@ -433,11 +433,11 @@ Module keys
         Dim EncryptedKeyBlob2() As Byte = {}
         Dim RetValue As String = ""
         Dim x As Long = 0
-        Dim pub_key_blob() As Byte = {}
-        Dim ASN_PK() As Byte = {}
-        Dim ASN_PRK() As Byte = {}
+        Dim PrivKeyASN() As Byte = {}
+        Dim PubKeyBlob() As Byte = {}
+        Dim PubKeyPEM() As Byte = {}
         Dim PW_array(7) As Byte
-        Dim new_IV(23) As Byte
+        Dim PIN_pwd(23) As Byte
         SaveCertificateAndKeyBlob = False
 
         PrivateASNKeyPath = (KeyPath + "PrivateASNKey.dat")
@@ -455,18 +455,18 @@ Module keys
             Next
 
             If CertificateSerial(NewCertificate) <> "" Then
-                If ASN.KeyBLOB2PEM(ASN_PK, ASN_PRK, NewPrivateKeyBlob, pub_key_blob) Then
+                If ASN.KeyBLOB2PEM(PubKeyBlob, PubKeyPEM, NewPrivateKeyBlob, PrivKeyASN) Then
 
                     Err.Clear()
 
-                    If ASN_PK.Length > 10 And ASN_PRK.Length > 0 And NewPrivateKeyBlob.Length > 10 And pub_key_blob.Length > 10 Then
+                    If PubKeyBlob.Length > 10 And PubKeyPEM.Length > 0 And NewPrivateKeyBlob.Length > 10 And PrivKeyASN.Length > 10 Then
                         If Err.Number = 0 Then
-                            If KeyLength_PK(pub_key_blob) > 0 Then
-                                If ASN.S_EnCrypt(pub_key_blob, EncryptedKeyBlob1, new_IV, PW_array) Then
-                                    If ASN.S_EnCrypt(NewPrivateKeyBlob, EncryptedKeyBlob2, new_IV, PW_array) Then
+                            If KeyLength_PK(PrivKeyASN) > 0 Then
+                                If ASN.S_EnCrypt(PrivKeyASN, EncryptedKeyBlob1, PIN_pwd, PW_array) Then
+                                    If ASN.S_EnCrypt(NewPrivateKeyBlob, EncryptedKeyBlob2, PIN_pwd, PW_array) Then
 
                                         Err.Clear()
-                                        If EncryptedKeyBlob1.Length > 0 And EncryptedKeyBlob2.Length > 0 And ASN_PK.Length > 0 And NewCertificate.Length > 0 Then
+                                        If EncryptedKeyBlob1.Length > 0 And EncryptedKeyBlob2.Length > 0 And PubKeyBlob.Length > 0 And NewCertificate.Length > 0 Then
                                             If Err.Number = 0 Then
                                                 If File.Exists(PrivateASNKeyPath) Then File.Delete(PrivateASNKeyPath)
                                                 If File.Exists(PrivateBlobKeyPath) Then File.Delete(PrivateBlobKeyPath)
@@ -486,7 +486,7 @@ Module keys
 
                                                 Dim Written As Boolean = WriteByteArray2File(EncryptedKeyBlob1, PrivateASNKeyPath)
                                                 Written = WriteByteArray2File(EncryptedKeyBlob2, PrivateBlobKeyPath) And Written
-                                                Written = WriteByteArray2File(ASN_PK, KeyPath + "pk.dat") And Written
+                                                Written = WriteByteArray2File(PubKeyBlob, KeyPath + "pk.dat") And Written
                                                 Written = WriteByteArray2File(NewCertificate, KeyPath + "default.cer") And Written
                                                 RetValue = regi.RegReadHKLM("Software\\Selravio\\CSP", "InstallDir")
 

@@ -297,7 +297,7 @@ Module regi
 
         Dim mykey As String
         Dim myreg As RegistryKey
-        Dim ponto As String
+        Dim StoreDir As String
 
         ' Once a store path has been read, it is returned for the rest of the process and
         ' later registry edits are not seen. Callers append the file name directly, so the
@@ -325,14 +325,14 @@ Module regi
 
                 If Not FolderExists(StorePath) Then Directory.CreateDirectory(StorePath)
 
-                ponto = StorePath
-                If Not (Right(ponto, 1) = "\") Then ponto = ponto & "\"
+                StoreDir = StorePath
+                If Not (Right(StoreDir, 1) = "\") Then StoreDir = StoreDir & "\"
 
                 If Not (Right(AppPath, 1) = "\") Then AppPath = AppPath & "\"
 
                 ' Copies default.cer into the store on first load if the store lacks one. An
                 ' existing copy is never replaced.
-                If FileExists(AppPath & "default.cer") And Not FileExists(ponto & "default.cer") Then System.IO.File.Copy(AppPath & "default.cer", ponto & "default.cer")
+                If FileExists(AppPath & "default.cer") And Not FileExists(StoreDir & "default.cer") Then System.IO.File.Copy(AppPath & "default.cer", StoreDir & "default.cer")
 
                 LoadCertDir_Reg = True
             Else

@@ -496,7 +496,7 @@ Friend Module uSD
                 If LastKeylen > 10 And LastkeylenApp = KeyApp And LastKeylenFile = CardKeyID Then
                     Keylen = LastKeylen
                 End If
-                If Keylen < 1000 Then get_PublicKey(KeyApp, CardKeyID, Publickey_Exponent, Publickey_Modulus, PKblob, PKPem)
+                If Keylen < 1000 Then get_PublicKey(KeyApp, CardKeyID, Publickey_Modulus, Publickey_Exponent, PKblob, PKPem)
                 If LastKeylen > 1000 And LastkeylenApp = KeyApp And LastKeylenFile = CardKeyID Then
                     Keylen = LastKeylen
                 End If
@@ -580,8 +580,8 @@ Friend Module uSD
     End Function
     Public Function get_PublicKey(ByVal KeyApp As Application, ByVal FileID As String, ByRef Modulus() As Byte, ByRef Exponent() As Byte, ByRef PKBlob() As Byte, ByRef PKPEM() As Byte) As Boolean
         On Error Resume Next
-        Dim RSA_Key2 As Byte() = New Byte() {}
-        Dim PK_Modulus As Byte() = New Byte() {}
+        Dim PrivateKeyBlob As Byte() = New Byte() {}
+        Dim PrivateKeyPEM As Byte() = New Byte() {}
         Dim FB As Boolean = False
         If KeyApp = Application.EXTKey Or KeyApp = Application.TCKEY Then
             If Not Connected Then Connect2Card()
@@ -609,7 +609,7 @@ Friend Module uSD
                     If Modulus.Length > 0 And Exponent.Length > 0 Then
                         If Err.Number = 0 Then
                             If ASN.MakePublicBlob(Modulus, Exponent, PKBlob) Then
-                                If ASN.KeyBLOB2PEM(PKBlob, PKPEM, RSA_Key2, PK_Modulus) Then
+                                If ASN.KeyBLOB2PEM(PKBlob, PKPEM, PrivateKeyBlob, PrivateKeyPEM) Then
                                     FB = True
                                     If Modulus.Length > 10 Then
                                         LastKeylen = Modulus.Length * 8
@@ -989,8 +989,8 @@ Friend Module uSD
             On Error Resume Next
             Dim Result() As Byte = New Byte() {}
             Dim File_cert() As Byte = New Byte() {}
-            Dim RSA_Key2 As Byte() = New Byte() {}
-            Dim File_Modulus2 As Byte() = New Byte() {}
+            Dim Modulus As Byte() = New Byte() {}
+            Dim Exponent As Byte() = New Byte() {}
             Dim PKblob() As Byte = New Byte() {}
             Dim PKPem() As Byte = New Byte() {}
             Dim tmp As String = ""
@@ -1012,23 +1012,23 @@ Friend Module uSD
                     Else
                         Select Case FileID
                             Case "4331"
-                                If KeyApp = Application.EXTKey Then get_PublicKey(KeyApp, "4E01", RSA_Key2, File_Modulus2, PKblob, PKPem)
-                                If KeyApp = Application.TCKEY Then get_PublicKey(KeyApp, "4E03", RSA_Key2, File_Modulus2, PKblob, PKPem)
+                                If KeyApp = Application.EXTKey Then get_PublicKey(KeyApp, "4E01", Modulus, Exponent, PKblob, PKPem)
+                                If KeyApp = Application.TCKEY Then get_PublicKey(KeyApp, "4E03", Modulus, Exponent, PKblob, PKPem)
                             Case "4332"
-                                If KeyApp = Application.EXTKey Then get_PublicKey(KeyApp, "4E02", RSA_Key2, File_Modulus2, PKblob, PKPem)
-                                If KeyApp = Application.TCKEY Then get_PublicKey(KeyApp, "4E04", RSA_Key2, File_Modulus2, PKblob, PKPem)
+                                If KeyApp = Application.EXTKey Then get_PublicKey(KeyApp, "4E02", Modulus, Exponent, PKblob, PKPem)
+                                If KeyApp = Application.TCKEY Then get_PublicKey(KeyApp, "4E04", Modulus, Exponent, PKblob, PKPem)
                             Case "4333"
-                                If KeyApp = Application.EXTKey Then get_PublicKey(KeyApp, "4E03", RSA_Key2, File_Modulus2, PKblob, PKPem)
-                                If KeyApp = Application.TCKEY Then get_PublicKey(KeyApp, "4E05", RSA_Key2, File_Modulus2, PKblob, PKPem)
+                                If KeyApp = Application.EXTKey Then get_PublicKey(KeyApp, "4E03", Modulus, Exponent, PKblob, PKPem)
+                                If KeyApp = Application.TCKEY Then get_PublicKey(KeyApp, "4E05", Modulus, Exponent, PKblob, PKPem)
                             Case "4334"
-                                If KeyApp = Application.EXTKey Then get_PublicKey(KeyApp, "4E04", RSA_Key2, File_Modulus2, PKblob, PKPem)
-                                If KeyApp = Application.TCKEY Then get_PublicKey(KeyApp, "4E06", RSA_Key2, File_Modulus2, PKblob, PKPem)
+                                If KeyApp = Application.EXTKey Then get_PublicKey(KeyApp, "4E04", Modulus, Exponent, PKblob, PKPem)
+                                If KeyApp = Application.TCKEY Then get_PublicKey(KeyApp, "4E06", Modulus, Exponent, PKblob, PKPem)
 
 
                         End Select
-                        If RSA_Key2.Length > 10 And File_cert.Length > 10 Then
+                        If Modulus.Length > 10 And File_cert.Length > 10 Then
                             ASN.ByteArray2HEXString(File_cert, tmp)
-                            ASN.ByteArray2HEXString(RSA_Key2, Key)
+                            ASN.ByteArray2HEXString(Modulus, Key)
 
                             If Not tmp = "" And Not Key = "" Then
                                 If InStr(tmp, Key) = 0 Then
