@@ -1,6 +1,6 @@
 Imports Xunit
 
-''' <summary>Job 20: the class's own self-test routines.</summary>
+''' <summary>The class's own self-test routines.</summary>
 Public Class SelfTests
     <Fact>
     Public Sub SelfTestsLeaveTheKeyUnder000000()

@@ -3,8 +3,8 @@ Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
 Imports Xunit
 
-''' <summary>Jobs 15 to 18 in software: encrypt, decrypt, sign a hash and recover it.</summary>
-Public Class CryptoJobs
+''' <summary>Encryption, decryption, signing a hash and recovering it, in software.</summary>
+Public Class CryptoTests
     Private ReadOnly Text As Byte() = Encoding.UTF8.GetBytes("RawRSA text")
 
     <Fact>

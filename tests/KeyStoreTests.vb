@@ -3,8 +3,8 @@ Imports System.Security.Cryptography
 Imports System.Security.Cryptography.X509Certificates
 Imports Xunit
 
-''' <summary>Jobs 4, 5 and 8 to 14: key pairs, the PIN-protected store and the certificates.</summary>
-Public Class KeyStoreJobs
+''' <summary>Key pairs, the PIN-protected store and the certificates.</summary>
+Public Class KeyStoreTests
     Private PrivateBlob As Byte() = {}, PublicBlob As Byte() = {}, PrivatePEM As Byte() = {}, PublicPEM As Byte() = {}
 
     ''' <summary>A new key pair, stored with the server certificate under the PIN 2468.</summary>

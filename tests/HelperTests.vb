@@ -1,8 +1,8 @@
 Imports System.IO
 Imports Xunit
 
-''' <summary>Jobs 1, 2, 3, 6 and 7: random bytes, hex text, files, key length and padding.</summary>
-Public Class HelperJobs
+''' <summary>Random bytes, hex text, files, key length and padding.</summary>
+Public Class HelperTests
     <Fact>
     Public Sub RandomBytesAreNonzeroAndNew()
         Dim RSA = Store.Fresh()

@@ -4,10 +4,10 @@ Imports System.Security.Cryptography.X509Certificates
 Imports System.Text
 Imports Xunit
 
-''' <summary>Job 19: the smart card in the microSD slot, simulated by the TCOSdriverLib stand-in.</summary>
-Public Class CardJob
+''' <summary>The smart card in the microSD slot, simulated by the TCOSdriverLib stand-in.</summary>
+Public Class CardTests
     <Fact>
-    Public Sub JobsGoToTheCardWhileOneIsPresent()
+    Public Sub CallsGoToTheCardWhileOneIsPresent()
         Dim RSA = Store.Fresh()
         Dim Card As String = Path.Combine(Store.Root, "card")
         Directory.CreateDirectory(Card)
