@@ -288,7 +288,7 @@ Public Class RSA_Class
         End If
 
 
-        Res = RSA.[Info]()
+        Res = RSA.Info()
         RSA.InitializeKeys()
         Res = RSA.LoadRSAPubKey(Key(0), Key.Length)
         If Res = 0 Then
@@ -386,7 +386,7 @@ Public Class RSA_Class
             End If
             If lKeylength = Data.Length Then
 
-                Res = RSA.[Info]()
+                Res = RSA.Info()
                 RSA.InitializeKeys()
                 Res = RSA.LoadRSAPriKey(Key(0), Key.Length)
                 If Res = 0 Then
@@ -452,7 +452,7 @@ Public Class RSA_Class
             End If
             ASN.Normalize(Data, lKeylength)
         End If
-        Res = RSA.[Info]()
+        Res = RSA.Info()
         RSA.InitializeKeys()
         Res = RSA.LoadRSAPubKey(Key(0), Key.Length)
         If Res = 0 Then
@@ -534,7 +534,7 @@ Public Class RSA_Class
             End If
             If lKeylength = Data.Length Then
 
-                Res = RSA.[Info]()
+                Res = RSA.Info()
                 RSA.InitializeKeys()
                 Res = RSA.LoadRSAPriKey(Key(0), Key.Length)
                 If Res = 0 Then
